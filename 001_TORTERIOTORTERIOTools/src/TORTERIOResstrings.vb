@@ -237,6 +237,12 @@ Public Class TORTERIOResStrings
                                           OleCon = Nothing
                                    End If
                             End Try
+                            ' A successful load is remembered, so the same database and culture are not
+                            ' loaded again.
+                            If ReturnOK Then
+                                   pResDatabaseNameCurrent = DBName.ToUpper
+                                   pResCultureShortNameCurrent = CultureShortName.ToUpper
+                            End If
                      End If
               ElseIf Not DBName Is Nothing Then
                      If ignoreCriticalMessages Then
@@ -382,6 +388,12 @@ Public Class TORTERIOResStrings
                                           TORTERIOMessaging.MessageAdd("Error connecting to Resource-Database '" & DBName & "'", "TORTERIO.TORTERIOTools.TORTERIOResStrings.setResDatabaseName", Nothing, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
                                    End If
                             End Try
+                            ' A successful load is remembered, so the same database and culture are not
+                            ' loaded again.
+                            If ReturnOK Then
+                                   pResDatabaseNameCurrent = DBName.ToUpper
+                                   pResCultureShortNameCurrent = CultureShortName.ToUpper
+                            End If
                      End If
               ElseIf Not DBName Is Nothing Then
                      If ignoreCriticalMessages Then

@@ -386,7 +386,7 @@ Public Class CylaTro
                     ' formula refresh.
                     If Not BlRefID_AttrRef Is Nothing AndAlso TORTERIOTools.TORTERIOString.TORTERIO_CharCount(BlRefID_AttrRef.TextString, "|") >= 1 Then
                         'check if it is a master
-                        Dim IsMaster As Boolean = isMaster(BlRefID_AttrRef.TextString)
+                        Dim IsMaster As Boolean = CylaTro.isMaster(BlRefID_AttrRef.TextString)
 
                         ' For a non-master, every matching block is copied into this one in
                         ' selection order, so the last match wins. The block itself may be in the

@@ -241,8 +241,8 @@ Public Class CylaTroLoad
         If False = TORTERIOAcadConn.TORTERIOAcConn.AcConnect Then
           Call TORTERIOTools.TORTERIOMessaging.MessageAdd("Could not initialize TORTERIO.BlockCalcAtt", "TORTERIO.CylaTroLoad.BlockCalcAttInitialize.Initialize", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
         Else
-          Dim pAssemblyFullName As String = System.Reflection.Assembly.GetExecutingAssembly.Location
-          ' Three path levels are removed. For example C:\Apps\Tool\bin\x.dll gives
+          Dim pAssemblyFullName As String = System.Reflection.Assembly.GetExecutingAssembly.Location.Replace("/", "\")
+          ' Three path levels are removed, a "/" read as "\". For example C:\Apps\Tool\bin\x.dll gives
           ' C:\Apps\Tool\bin, then C:\Apps\Tool, then C:\Apps, stored as "C:\Apps\".
           Dim pAssemblyPath As String = Left(pAssemblyFullName, pAssemblyFullName.LastIndexOf("\"))
           Dim pAppPath As String = Left(pAssemblyPath, pAssemblyPath.LastIndexOf("\"))
@@ -286,7 +286,7 @@ Public Class CylaTroLoad
       ' Assigning the WithEvents field hooks DocumentActivated and DocumentToBeDestroyed for all
       ' documents.
       pAcadDocColl = TORTERIOAcConn.AcadDocCOLL
-      pAcadDoc = TORTERIOAcConn.AcadDocument_Current
+      AcadDoc = TORTERIOAcConn.AcadDocument_Current
       Call TORTERIOAcConn.AcSendMessage("TORTERIO_BlockCalcAtt loaded", True, False, True)
     End Sub
 
@@ -361,12 +361,11 @@ Public Class CylaTroLoad
       Dim pFilterStr As String = pPR.StringResult.Trim
 
       If pFilterStr.Length > 0 Then
-        ' This writes the backing field directly. The entries keep their case and My.Settings is
-        ' not changed. Both ';' and ',' separate entries.
-        pBlockNameFilterArr = pFilterStr.Replace(";", ",").Split(","c)
+        ' The property upper-cases the entries and stores them. Both ';' and ',' separate entries.
+        BlockNameFilterArr = pFilterStr.Replace(";", ",").Split(","c)
       ElseIf pFilterStr.Length <= 0 Then
         ' An empty answer means all blocks.
-        pBlockNameFilterArr = New String() {"*"}
+        BlockNameFilterArr = New String() {"*"}
       End If
     End Sub
 
