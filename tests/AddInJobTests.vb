@@ -12,7 +12,7 @@ Public Class AddInJobTests
     Return S
   End Function
 
-  <Fact> Public Sub Load_ConnectsStoresTheAppsPathAndHooksTheDrawing()
+  <Fact> Public Sub Load_ConnectsAndStoresTheAppsPath()
     Using S As New AcadSession
       Assert.True(S.Loaded)
       Assert.Contains("TORTERIO_BlockCalcAtt loaded", S.Output)
@@ -27,7 +27,8 @@ Public Class AddInJobTests
   End Sub
 
   <Fact> Public Sub Load_InALicenceFolderShowsTheRefusalAndFails()
-    Dim Bin As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString("N"), "TORTERIO_BlockCalcAtt", "bin")
+    Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString("N"))
+    Dim Bin As String = IO.Path.Combine(Folder, "TORTERIO_BlockCalcAtt", "bin")
     IO.Directory.CreateDirectory(Bin)
     For Each F As String In IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
       IO.File.Copy(F, IO.Path.Combine(Bin, IO.Path.GetFileName(F)))
@@ -44,6 +45,7 @@ Public Class AddInJobTests
       Assert.Contains("Cannot load assembly. Error details: Fehler bei Registrierung der TORTERIO_BlockCalcAtt - Lizenz", Output)
       Assert.Contains("Unknown command ""TORTERIO_BlockCalcAtt_Update""", Output)
     End Using
+    IO.Directory.Delete(Folder, True)
   End Sub
 
   <Fact> Public Sub LoadCommand_HooksTheDrawingAgain()
