@@ -28,7 +28,7 @@ Public Class AddInJobTests
 
   <Fact> Public Sub Load_InALicenceFolderShowsTheRefusalAndFails()
     Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString("N"))
-    Dim Bin As String = IO.Path.Combine(Folder, "TORTERIO_BlockCalcAtt", "bin")
+    Dim Bin As String = IO.Path.Combine(Folder, "TORTERIO_BlockCalcAtt")
     IO.Directory.CreateDirectory(Bin)
     For Each F As String In IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
       IO.File.Copy(F, IO.Path.Combine(Bin, IO.Path.GetFileName(F)))

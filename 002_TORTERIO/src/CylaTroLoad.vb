@@ -228,8 +228,8 @@ Public Class CylaTroLoad
 
       If pIsRegistered Then
         ' The licence is checked only when the assembly runs from a folder named
-        ' TORTERIO_BlockCalcAtt. Elsewhere pIsRegistered keeps its initial True.
-        If My.Application.Info.DirectoryPath.ToUpper.Replace("/", "\").Contains("\TORTERIO_BLOCKCALCATT\") Then
+        ' TORTERIO_BlockCalcAtt or one below it. Elsewhere pIsRegistered keeps its initial True.
+        If (My.Application.Info.DirectoryPath & "\").ToUpper.Replace("/", "\").Contains("\TORTERIO_BLOCKCALCATT\") Then
           ' The major version and the file's last-write date as yyyyMMdd are passed to the
           ' check.
           pIsRegistered = RegUpdate.Registration.Registration.TORTERIO_isregistered("TORTERIO_BlockCalcAtt", "5012", My.Application.Info.Version.Major.ToString, FileToReg.LastWriteTime.ToString("yyyyMMdd"), False, False, "", False)
