@@ -1,4 +1,4 @@
-' Stand-in for AutoCAD (a CAD host, not rebuilt): the Runtime types that the add-in uses.
+' Stand-in for AutoCAD (a CAD host, not rebuilt): the Runtime, Colors and Geometry types that the add-in uses.
 Namespace Autodesk.AutoCAD.Runtime
 
   Public Interface IExtensionApplication
@@ -7,7 +7,6 @@ Namespace Autodesk.AutoCAD.Runtime
   End Interface
 
   <Flags()> Public Enum CommandFlags
-    Modal = 0
     UsePickSet = 2
     Session = &H200000
     Interruptible = &H100000
