@@ -428,15 +428,18 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Private ReadOnly pRecords As New List(Of ObjectId)
 
     ''' <summary>
-    ''' Names compare ignoring case, as in AutoCAD.
+    ''' The record of that name, compared ignoring case as in AutoCAD; Null when there is none.
     ''' </summary>
+    Private Function Find(ByVal Name As String) As ObjectId
+      Return pRecords.Find(Function(r) String.Equals(CType(r.pObj, SymbolTableRecord).Name, Name, StringComparison.OrdinalIgnoreCase))
+    End Function
     Public Function Has(ByVal Name As String) As Boolean
-      Return pRecords.Exists(Function(r) String.Equals(CType(r.pObj, SymbolTableRecord).Name, Name, StringComparison.OrdinalIgnoreCase))
+      Return Not Find(Name).IsNull
     End Function
     Default Public ReadOnly Property Item(ByVal Name As String) As ObjectId
       Get
         If Not Has(Name) Then Throw New ArgumentException("eKeyNotFound: " & Name)
-        Return pRecords.Find(Function(r) String.Equals(CType(r.pObj, SymbolTableRecord).Name, Name, StringComparison.OrdinalIgnoreCase))
+        Return Find(Name)
       End Get
     End Property
     Public Function Add(ByVal Record As SymbolTableRecord) As ObjectId
