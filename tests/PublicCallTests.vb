@@ -98,9 +98,13 @@ Public Class PublicCallTests
       S.Enter("BLOCK OMV_WF1F01 NENNWEITE_OMV01 ANLAGENKENNZAHL_OMV03 LEITUNGSNUMMER_OMV04 NAME TXT_OMV02 TXT_OMV05",
               "BLOCK OMV_6Q2C23 END_1_NOM_DIA TXT END_2_NOM_DIA")
       Dim Pipe As String = S.Insert("OMV_WF1F01", "0,0", "DN50-AB123", "DN50-AB123", "x", "Text", "x", "x")
-      Dim Reducer As String = S.Insert("OMV_6Q2C23", "0,9", "50/40", "x", "y")
-      CylaTro.updateDBObjColl(S.Doc, S.Ids(Pipe, Reducer), True)
-      Assert.Equal({"DN50", "AB", "123", "", "-", "-"}, {"NENNWEITE_OMV01", "ANLAGENKENNZAHL_OMV03", "LEITUNGSNUMMER_OMV04", "NAME", "TXT_OMV02", "TXT_OMV05"}.Select(Function(t) S.Att(Pipe, t).TextString))
+      ' Only ANLAGENKENNZAHL and LEITUNGSNUMMER hold the combined text.
+      Dim Pipe2 As String = S.Insert("OMV_WF1F01", "9,0", "DN80", "DN50-AB123", "DN50-AB123", "Text", "x", "x")
+      Dim Reducer As String = S.Insert("OMV_6Q2C23", "0,9", "50/40", "x", "50/40")
+      CylaTro.updateDBObjColl(S.Doc, S.Ids(Pipe, Pipe2, Reducer), True)
+      For Each P As String In {Pipe, Pipe2}
+        Assert.Equal({"DN50", "AB", "123", "", "-", "-"}, {"NENNWEITE_OMV01", "ANLAGENKENNZAHL_OMV03", "LEITUNGSNUMMER_OMV04", "NAME", "TXT_OMV02", "TXT_OMV05"}.Select(Function(t) S.Att(P, t).TextString))
+      Next
       Assert.Equal({"50", "/", "40"}, {"END_1_NOM_DIA", "TXT", "END_2_NOM_DIA"}.Select(Function(t) S.Att(Reducer, t).TextString))
     End Using
   End Sub
@@ -146,7 +150,7 @@ Public Class PublicCallTests
   <Fact> Public Sub VisualLisp_EvaluatesOrReportsTheError()
     Using S As New AcadSession
       Assert.Equal(8.0, TORTERIOBlockCalcLISP.EvalThroughLisp(S.Doc, "(+ 1 (* 2 3.5))"))
-      Assert.Equal("EvalThroughLisp(0) Fehlermeldung: no function definition: SQRT", TORTERIOBlockCalcLISP.EvalThroughLisp(S.Doc, "(sqrt 4)"))
+      Assert.Equal("EvalThroughLisp(0) Fehlermeldung: no function definition: SQRT", TORTERIOBlockCalcLISP.EvalThroughLisp(S.Doc, "(sqrt 4)", True))
       TORTERIOBlockCalcLISP.VLObjExit()
       Assert.Equal(6, TORTERIOBlockCalcLISP.EvalThroughLisp(S.Doc, "(* 2 3)"))
     End Using

@@ -30,9 +30,9 @@ Public Class TORTERIOBlockCalcLISP
             tmpLispString = pVL.ActiveDocument.Functions.Item("eval").funcall(tmpLispString)
             ReturnValue = tmpLispString
         Catch ex As Exception
-            ' Errors are not thrown; the caller gets this text as the result and can only
-            ' recognise a failure by its prefix.
-            ReturnValue = "EvalThroughLisp(0) Fehlermeldung: " & Err.Description
+            ' Errors are not thrown. With ReturnErrorMessage the caller gets this text as the
+            ' result and can only recognise a failure by its prefix; without it, "".
+            If ReturnErrorMessage Then ReturnValue = "EvalThroughLisp(0) Fehlermeldung: " & Err.Description
         Finally
             tmpLispString = Nothing
         End Try
@@ -293,7 +293,9 @@ Public Class OMVspecific
                 ' The attributes are tried in this order, and the next one is written only when
                 ' the previous call returns False; under standard 0
                 ' PROZESSGROESSENNUMMER_ELVONIA02 gets only the bare number.
-                If Not TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, AttColl, "NUMMER", tmpTAGNummerNeuString, False, False) Then
+                If tmpTAGNummerNeuString.Length = 0 Then
+                    ' Another standard builds no number, so the stored one is kept.
+                ElseIf Not TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, AttColl, "NUMMER", tmpTAGNummerNeuString, False, False) Then
                     If Not TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, AttColl, "TAG_NUMMER_ELVONIA02", tmpTAGNummerNeuString, False, True) Then
                         If Not TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, AttColl, "NUMMER_ELVONIA01", tmpTAGNummerNeuString, False, True) Then
                             Select Case Val(tmpTAGStandard)
@@ -313,10 +315,12 @@ Public Class OMVspecific
                 ' Reached when any check above fails, so the attribute is overwritten with this
                 ' text.
                 TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, AttColl, "TAG_NUMMER_NORM", "not evaluated, missing input", False, False)
+                ReturnValue = False
             End If
         Catch ex As Exception
             TORTERIOMessaging.MessageAdd("Unknown error updating values for TAG-Numbers",
                                     "TORTERIO.CylaTro.OMVspecific.updateAttributes", ex, TORTERIOMessaging.MsgTypes.Disabled_3, False, Nothing)
+            ReturnValue = False
         End Try
         Return ReturnValue
     End Function

@@ -251,6 +251,7 @@ Public Class CylaTro
 
                 TrAct.Commit()
             Catch ex As Exception
+                TORTERIOTools.TORTERIOMessaging.MessageAdd(getResStr("Error marking duplicate masters"), "TORTERIO.CylaTro.markDoubleMasters", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             Finally
                 If Not TrAct Is Nothing Then
                     TrAct.Dispose()
@@ -305,11 +306,11 @@ Public Class CylaTro
                         Dim LeitAttRef As AttributeReference = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttRef(TrAct, BlRef.AttributeCollection, "LEITUNGSNUMMER_OMV04", OpenMode.ForRead) '_WF1F01_var07 soll Leitungsnummer
                         If Not NennAttRef Is Nothing AndAlso Not AnlAttRef Is Nothing AndAlso Not LeitAttRef Is Nothing AndAlso AnlAttRef.TextString.IndexOf("-") >= 0 AndAlso _
                             (NennAttRef.TextString = AnlAttRef.TextString OrElse AnlAttRef.TextString = LeitAttRef.TextString) Then
-                            ' The NENNWEITE text is split at "-". The part before it goes to
+                            ' The ANLAGENKENNZAHL text is split at "-". The part before it goes to
                             ' NENNWEITE. From the part after it, Left takes 2 characters for
                             ' ANLAGENKENNZAHL and Mid from character 3 takes the rest for
                             ' LEITUNGSNUMMER. For example, "AB123" gives "AB" and "123".
-                            Dim attext As String = NennAttRef.TextString
+                            Dim attext As String = AnlAttRef.TextString
                             Dim ablage As String = TORTERIOTools.TORTERIOString.TORTERIO_StringPart(attext, 0, "-")
                             Dim linie As String = TORTERIOTools.TORTERIOString.TORTERIO_StringPart(attext, 1, "-")
                             TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, "NENNWEITE_OMV01", ablage, False, False) '_WF1F01_var03 soll Nennweite
@@ -331,7 +332,7 @@ Public Class CylaTro
                         Dim Nennw2 As AttributeReference = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttRef(TrAct, BlRef.AttributeCollection, "END_2_NOM_DIA", OpenMode.ForRead) '_var04
                         If Not Nennw1 Is Nothing AndAlso Not FText Is Nothing AndAlso Not Nennw2 Is Nothing Then
                             Dim attext As String = ""
-                            If Nennw1.TextString = FText.TextString OrElse Nennw2.TextString = FText.TextString OrElse Nennw2.TextString = Nennw2.TextString Then
+                            If Nennw1.TextString = FText.TextString OrElse Nennw2.TextString = FText.TextString OrElse Nennw1.TextString = Nennw2.TextString Then
                                 If Nennw1.TextString.IndexOf("/") >= 0 Then
                                     attext = Nennw1.TextString
                                 ElseIf Nennw2.TextString.IndexOf("/") >= 0 Then

@@ -82,7 +82,7 @@ Public Class CylaTroLoad
         If e.Document IsNot Nothing Then
           ' When the tracked document closes, tracking is cleared so that no handlers stay on
           ' its database. Errors here are ignored.
-          If pAcadDoc.Name = e.Document.Name OrElse pAcadDoc.Database.Filename = e.Document.Database.Filename Then AcadDoc = Nothing
+          If pAcadDoc.Name = e.Document.Name AndAlso pAcadDoc.Database.Filename = e.Document.Database.Filename Then AcadDoc = Nothing
         End If
       End If
     Catch ex As Exception

@@ -28,11 +28,11 @@ Public Class TORTERIOBlockCalcFormulas
                     Case "LONGDATE"
                         stGST = Format(Date.Now, "dddd,  d.MMM yyyy")
                     Case "LONGTIME"
-                        stGST = Format(Date.Now, "hh:mm:ss")
+                        stGST = Format(Date.Now, "HH:mm:ss")
                     Case "SHORTDATE"
                         stGST = Format(Date.Now, "yy.M.d")
                     Case "SHORTTIME"
-                        stGST = Format(Date.Now, "h:m")
+                        stGST = Format(Date.Now, "H:m")
                     Case "USERNAME"
                         stGST = System.Environment.UserName
                     Case "COMPUTERNAME"
@@ -62,6 +62,8 @@ Public Class TORTERIOBlockCalcFormulas
                 stRc = stRc & Mid(TagString, GsCnt + 1, Start - (GsCnt + 1) - 1) & stGST
                 GsCnt = Ende
             Else
+                ' An unpaired "$" ends the search; the rest is taken from the last pair's end.
+                Ende = GsCnt
                 GsCnt = Len(TagString) + 1
             End If
         End While
@@ -289,6 +291,7 @@ Public Class TORTERIOBlockCalcFormulas
             End If
         Catch ex As Exception
             Debug.Print("ERR1:" & ex.Message)
+            MessageAdd("Error updating formula attributes", "TORTERIO.TORTERIOBlockCalcFormulas.AttribAktualisierungEinzel", ex, MsgTypes.All, False, Nothing)
         End Try
     End Sub
 
