@@ -124,17 +124,17 @@ Public Class TORTERIOBlockCalcFormulas
                     stRc = Format(pos.Z, stFormat)
 
                 Case "ROT"
-                    stRc = Format(CType(Attr, DBText).Rotation, stFormat)
+                    stRc = Format(Attr.Rotation, stFormat)
                 Case "HEIGHT"
-                    stRc = Format(CType(Attr, DBText).Height, stFormat)
+                    stRc = Format(Attr.Height, stFormat)
 
                 Case "STYLE"
-                    stRc = Format(CType(Attr, DBText).TextStyleName, stFormat)
+                    stRc = Format(Attr.TextStyleName, stFormat)
 
                 Case "WERT"
-                    stRc = Format(Replace(CType(Attr, DBText).TextString, ".", ","), stFormat)
+                    stRc = Format(Replace(Attr.TextString, ".", ","), stFormat)
                 Case "WERT2"
-                    Dim st As String = Replace(CType(Attr, DBText).TextString, ".", ",")
+                    Dim st As String = Replace(Attr.TextString, ".", ",")
                     If InStr(st, "=") > 0 Then
                         st = Trim(Mid(st, InStr(st, "=") + 1))
                     End If
@@ -146,15 +146,15 @@ Public Class TORTERIOBlockCalcFormulas
                     stRc = Format(Attr.Tag, stFormat)
                     '--------------allg. Eigenschaften---------------------------------------------
                 Case "LAYER"
-                    stRc = Format(CType(Attr, Entity).Layer, stFormat)
+                    stRc = Format(Attr.Layer, stFormat)
                 Case "COLOR"
-                    stRc = Format(CType(Attr, Entity).Color, stFormat)
+                    stRc = Format(Attr.Color, stFormat)
                 Case "LINETYPE"
-                    stRc = Format(CType(Attr, Entity).Linetype, stFormat)
+                    stRc = Format(Attr.Linetype, stFormat)
                 Case "LINEWEIGHT"
-                    stRc = Format(CType(Attr, Entity).LineWeight, stFormat)
+                    stRc = Format(Attr.LineWeight, stFormat)
                 Case "LINETYPESCALE"
-                    stRc = Format(CType(Attr, Entity).LinetypeScale, stFormat)
+                    stRc = Format(Attr.LinetypeScale, stFormat)
 
                 Case Else
                     stRc = " Attributwert <" & stWert & "> nicht erkannt "
@@ -192,15 +192,15 @@ Public Class TORTERIOBlockCalcFormulas
                 stRc = Format(bl.Name, stFormat)
             '--------------allg. Eigenschaften---------------------------------------------
             Case "LAYER"
-                stRc = Format(CType(bl, Entity).Layer, stFormat)
+                stRc = Format(bl.Layer, stFormat)
             Case "COLOR"
-                stRc = Format(CType(bl, Entity).Color, stFormat)
+                stRc = Format(bl.Color, stFormat)
             Case "LINETYPE"
-                stRc = Format(CType(bl, Entity).Linetype, stFormat)
+                stRc = Format(bl.Linetype, stFormat)
             Case "LINEWEIGHT"
-                stRc = Format(CType(bl, Entity).LineWeight, stFormat)
+                stRc = Format(bl.LineWeight, stFormat)
             Case "LINETYPESCALE"
-                stRc = Format(CType(bl, Entity).LinetypeScale, stFormat)
+                stRc = Format(bl.LinetypeScale, stFormat)
 
             Case Else
                 stRc = " Blockwert <" & stWert & "> nicht erkannt "
