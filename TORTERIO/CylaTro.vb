@@ -188,8 +188,6 @@ Public Class CylaTro
         If Not AcadDoc Is Nothing AndAlso Not ObjIDColl Is Nothing AndAlso ObjIDColl.Count > 0 Then
             Dim AcadDocLock As DocumentLock = Nothing
             Dim TrAct As Transaction = Nothing
-            Dim BlTyp As Type = GetType(BlockReference)
-            Dim AttTyp As Type = GetType(AttributeReference)
 
             Try
                 isActive = True
@@ -365,7 +363,6 @@ Public Class CylaTro
     Private Shared Function updateRefAtts(ByRef AcadDoc As Document, ByRef TrAct As Transaction, ByRef BlRef As BlockReference, _
                                           ByVal MasterToSlaveOnly As Boolean, ByVal UpdateOmvTags As Boolean) As Boolean
         Dim ReturnVal As Boolean = False
-        Dim tmp As Boolean = isActive
 
         Try
             'check validity

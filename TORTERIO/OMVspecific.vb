@@ -66,9 +66,7 @@ Public Class OMVspecific
     End Function
     Public Shared Function getSkBlockRefID(ByRef TrAct As Transaction, ByRef AcadDocDB As Database) As ObjectId
         Dim ReturnValue As ObjectId = ObjectId.Null
-        Dim tmpSkBlockRefID As ObjectId
         Try
-            tmpSkBlockRefID = ObjectId.Null
             ' The cached ID is reused only for the same file name and only while it still refers
             ' to a block reference; otherwise the block table is searched again.
             If pCachedSkBlRefID.IsValid AndAlso pCachedSkBlRefID.ObjectClass.DxfName = "INSERT" AndAlso AcadDocDB.Filename = pCachedSkAttributes_DwgName Then
@@ -132,7 +130,6 @@ Public Class OMVspecific
     Friend Shared Function updateAttributes(ByRef TrAct As Transaction, ByRef AttColl As Autodesk.AutoCAD.DatabaseServices.AttributeCollection, ByRef SkAttColl As Autodesk.AutoCAD.DatabaseServices.AttributeCollection) As Boolean
         Dim ReturnValue As Boolean = True
         Try
-            Dim AttValue As String = ""
             Dim tmpBool As Boolean = True
             ' Concatenated, so values from several of these attributes would run together into one
             ' string before parsing.
