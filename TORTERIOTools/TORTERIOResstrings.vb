@@ -70,7 +70,7 @@ Public Class TORTERIOResStrings
        ''' </summary>
        Public Function setResDatabase_SQLite(ByVal DBName As String, ByVal CultureShortName As String, Optional ignoreCriticalMessages As Boolean = False) As Boolean
               Dim ReturnOK As Boolean = False
-              Dim OleCon As SQLiteConnection = Nothing
+              Dim SQLiteCon As SQLiteConnection = Nothing
 
               If Not DBName Is Nothing AndAlso DBName.Length > 0 AndAlso My.Computer.FileSystem.FileExists(DBName) Then
                      ' Names are compared upper-cased, so a call that matches the stored database
@@ -92,14 +92,14 @@ Public Class TORTERIOResStrings
                                    If sDB.ToUpper.EndsWith(".MDB") Then
                                           sDB = Left(sDB, sDB.Length - 4) & ".SQLITE"
                                    End If
-                                   OleCon = New SQLiteConnection(ISHDBConnTools_SubClass.SQLiteFileToOLEConnectionString(sDB))
+                                   SQLiteCon = New SQLiteConnection(ISHDBConnTools_SubClass.SQLiteFileToOLEConnectionString(sDB))
 
                                    Dim da As SQLiteDataAdapter = Nothing
 
 
                                    'DB_ResStrings
                                    Try
-                                          If Not OleCon.State = ConnectionState.Open Then OleCon.Open()
+                                          If Not SQLiteCon.State = ConnectionState.Open Then SQLiteCon.Open()
 
                                           Dim mydataset1 As New DataSet
 
@@ -109,12 +109,12 @@ Public Class TORTERIOResStrings
                                                  ' culture. If the culture column does not exist,
                                                  ' Fill throws and the English column is tried
                                                  ' instead.
-                                                 da = New SQLiteDataAdapter("SELECT upper(" & FieldName_ID & ")," & FieldName_CulturePrefix & getCultureColumnSuffix(CultureShortName) & " FROM " & ResTableName, OleCon)
+                                                 da = New SQLiteDataAdapter("SELECT upper(" & FieldName_ID & ")," & FieldName_CulturePrefix & getCultureColumnSuffix(CultureShortName) & " FROM " & ResTableName, SQLiteCon)
                                                  da.Fill(mydataset1)
                                           Catch ex1st As Exception
                                                  TORTERIOMessaging.MessageAdd("Error getting language-specific data from Resource-Database (messages) for culture '" & CultureShortName & "'" & vbCrLf & "trying english instead", "TORTERIO.TORTERIOTools.TORTERIOResStrings.setResDatabase_SQLite", ex1st, TORTERIOMessaging.MsgTypes.Warning, False, Nothing)
                                                  Try
-                                                        da = New SQLiteDataAdapter("SELECT upper(" & FieldName_ID & ")," & FieldName_CultureEnglish & " FROM " & ResTableName, OleCon)
+                                                        da = New SQLiteDataAdapter("SELECT upper(" & FieldName_ID & ")," & FieldName_CultureEnglish & " FROM " & ResTableName, SQLiteCon)
                                                         da.Fill(mydataset1)
                                                  Catch ex2nd As Exception
                                                         If ignoreCriticalMessages Then
@@ -157,7 +157,7 @@ Public Class TORTERIOResStrings
                                           ' The messages block leaves the connection open. Open is
                                           ' only needed here when that block failed before opening
                                           ' it.
-                                          If Not OleCon.State = ConnectionState.Open Then OleCon.Open()
+                                          If Not SQLiteCon.State = ConnectionState.Open Then SQLiteCon.Open()
 
                                           Dim mydataset2 As New DataSet
 
@@ -166,12 +166,12 @@ Public Class TORTERIOResStrings
                                                  ' position, so their order here must match Row(0) to
                                                  ' Row(5). Only the text column depends on the
                                                  ' culture.
-                                                 da = New SQLiteDataAdapter("SELECT upper(" & FieldName_FormName & ")," & "upper(" & FieldName_ControlName & ")," & "upper(" & FieldName_PropName & ")," & FieldName_ToolTipIndex & ",upper(" & FieldName_ToolTipPropName & ")," & FieldName_CulturePrefix & getCultureColumnSuffix(CultureShortName) & " FROM " & ResTableName2, OleCon)
+                                                 da = New SQLiteDataAdapter("SELECT upper(" & FieldName_FormName & ")," & "upper(" & FieldName_ControlName & ")," & "upper(" & FieldName_PropName & ")," & FieldName_ToolTipIndex & ",upper(" & FieldName_ToolTipPropName & ")," & FieldName_CulturePrefix & getCultureColumnSuffix(CultureShortName) & " FROM " & ResTableName2, SQLiteCon)
                                                  da.Fill(mydataset2)
                                           Catch ex1st As Exception
                                                  TORTERIOMessaging.MessageAdd("Error getting language-specific data (controls) from Resource-Database for culture '" & CultureShortName & "'" & vbCrLf & "trying english instead", "TORTERIO.TORTERIOTools.TORTERIOResStrings.setResDatabase_SQLite", ex1st, TORTERIOMessaging.MsgTypes.Warning, False, Nothing)
                                                  Try
-                                                        da = New SQLiteDataAdapter("SELECT upper(" & FieldName_FormName & ")," & "upper(" & FieldName_ControlName & ")," & "upper(" & FieldName_PropName & ")," & FieldName_ToolTipIndex & ",upper(" & FieldName_ToolTipPropName & ")," & FieldName_CultureEnglish & " FROM " & ResTableName2, OleCon)
+                                                        da = New SQLiteDataAdapter("SELECT upper(" & FieldName_FormName & ")," & "upper(" & FieldName_ControlName & ")," & "upper(" & FieldName_PropName & ")," & FieldName_ToolTipIndex & ",upper(" & FieldName_ToolTipPropName & ")," & FieldName_CultureEnglish & " FROM " & ResTableName2, SQLiteCon)
                                                         da.Fill(mydataset2)
                                                  Catch ex2nd As Exception
                                                         If ignoreCriticalMessages Then
@@ -209,16 +209,16 @@ Public Class TORTERIOResStrings
                                           End If
 
 
-                                          If Not OleCon Is Nothing Then
-                                                 OleCon.Close()
-                                                 OleCon.Dispose()
-                                                 OleCon = Nothing
+                                          If Not SQLiteCon Is Nothing Then
+                                                 SQLiteCon.Close()
+                                                 SQLiteCon.Dispose()
+                                                 SQLiteCon = Nothing
                                           End If
 
                                    Catch ex As Exception
                                           TORTERIOMessaging.MessageAdd("Error connecting to Resource-Database (controls) '" & DBName & "'", "TORTERIO.TORTERIOTools.TORTERIOResStrings.setResDatabase_SQLite", Nothing, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
                                    Finally
-                                          If Not OleCon Is Nothing AndAlso OleCon.State = ConnectionState.Open Then OleCon.Close()
+                                          If Not SQLiteCon Is Nothing AndAlso SQLiteCon.State = ConnectionState.Open Then SQLiteCon.Close()
                                    End Try
 
 
@@ -229,12 +229,12 @@ Public Class TORTERIOResStrings
                                           TORTERIOMessaging.MessageAdd("Error connecting to Resource-Database '" & DBName & "'", "TORTERIO.TORTERIOTools.TORTERIOResStrings.setResDatabase_SQLite", Nothing, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
                                    End If
                             Finally
-                                   If Not OleCon Is Nothing Then
+                                   If Not SQLiteCon Is Nothing Then
                                           Try
-                                                 If Not OleCon.State = ConnectionState.Closed Then OleCon.Close()
-                                          Catch exOleCon As Exception
+                                                 If Not SQLiteCon.State = ConnectionState.Closed Then SQLiteCon.Close()
+                                          Catch exSQLiteCon As Exception
                                           End Try
-                                          OleCon = Nothing
+                                          SQLiteCon = Nothing
                                    End If
                             End Try
                             ' A successful load is remembered, so the same database and culture are not
