@@ -2,9 +2,9 @@ Imports TORTERIO.TORTERIOTools
 Imports Xunit
 
 ''' <summary>
-''' The jobs of the add-in as a user meets them at the command line of the host.
+''' The add-in as a user meets it at the command line of the host.
 ''' </summary>
-Public Class AddInJobTests
+Public Class CommandLineTests
 
   Private Shared Function Pumps() As AcadSession
     Dim S As New AcadSession
